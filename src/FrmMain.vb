@@ -216,15 +216,15 @@ Public Class FrmMain
         ' Only the first checked field, in this order, is used. If none is checked, adifText keeps
         ' whatever it held from the last send.
         If COMMENTToolStripMenuItem.Checked = True Then
-            adifText = "<COMMENT:" & Str(Len("eQSL " & Label5.Text)) & ">" & "eQSL" & Label5.Text
+            adifText = "<COMMENT:" & Len("eQSL " & Label5.Text) & ">" & "eQSL " & Label5.Text
         ElseIf QSLMSGToolStripMenuItem.Checked = True Then
-            adifText = "<QSLMSG:" & Str(Len("eQSL " & Label5.Text)) & ">" & "eQSL" & Label5.Text
+            adifText = "<QSLMSG:" & Len("eQSL " & Label5.Text) & ">" & "eQSL " & Label5.Text
         ElseIf USER1ToolStripMenuItem.Checked = True Then
-            adifText = "<USER_1:" & Str(Len("eQSL " & Label5.Text)) & ">" & "eQSL" & Label5.Text
+            adifText = "<USER_1:" & Len("eQSL " & Label5.Text) & ">" & "eQSL " & Label5.Text
         ElseIf USER2ToolStripMenuItem.Checked = True Then
-            adifText = "<USER_2:" & Str(Len("eQSL " & Label5.Text)) & ">" & "eQSL" & Label5.Text
+            adifText = "<USER_2:" & Len("eQSL " & Label5.Text) & ">" & "eQSL " & Label5.Text
         ElseIf USER3ToolStripMenuItem.Checked = True Then
-            adifText = "<USER_3:" & Str(Len("eQSL " & Label5.Text)) & ">" & "eQSL" & Label5.Text
+            adifText = "<USER_3:" & Len("eQSL " & Label5.Text) & ">" & "eQSL " & Label5.Text
         End If
         ' 12 is WM_SETTEXT, so this replaces the whole contents of the logger's text box rather
         ' than appending to it.
@@ -357,7 +357,7 @@ Public Class FrmMain
         End If
         ' A manual click resends only after a lookup found the callsign, and never for the zero
         ' date.
-        If foundFlag AndAlso strSplitArray(1) <> "0000-00-00" Then SendToLogger32()
+        If foundFlag AndAlso Label5.Text <> "0000-00-00" Then SendToLogger32()
     End Sub
 
     Private Sub COMMENTToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles COMMENTToolStripMenuItem.Click

@@ -48,15 +48,54 @@ Friend Module Program
         Return OnUi(condition)
     End Function
 
-    ' Starts the program from its default settings; busy is how many connections Logger32 refuses.
-    Sub StartProgram(Optional busy As Integer = 0)
+    ' Starts the program from its default settings and the given list file; busy is how many
+    ' connections Logger32 refuses.
+    Sub StartProgram(Optional busy As Integer = 0, Optional listFile As String = "")
         Environment.SetEnvironmentVariable("LOGGER32_BUSY", busy.ToString())
         OnUi(Sub()
                  Global.LookupEQSL.My.MySettings.Default.Reset()
+                 Global.LookupEQSL.My.MySettings.Default.FileName = listFile
+                 Global.LookupEQSL.My.MySettings.Default.FileTitle = IO.Path.GetFileName(listFile)
                  Connected = False
                  Logger32TextBoxhWnd = IntPtr.Zero
                  Global.LookupEQSL.My.MyProject.Forms.FrmMain.Show()
              End Sub)
+    End Sub
+
+    ' Starts the program with a small list file and waits until Logger32 has accepted it.
+    Sub ConnectProgram()
+        Dim listFile = IO.Path.Combine(IO.Path.GetTempPath(), "members.txt")
+        IO.File.WriteAllLines(listFile, {"DL1XYZ,2019-05-06", "K1ABC,2024-01-02", "W1AW,0000-00-00", "VE3ABCDEFG,2021-03-04"})
+        StartProgram(listFile:=listFile)
+        Assert.True(WaitFor(Function() Logger32TextBoxhWnd <> IntPtr.Zero))
+    End Sub
+
+    Function Logger32Control(name As String) As Control
+        Return OnUi(Function() Application.OpenForms.Cast(Of Form).First(Function(f) f.Text = "Logger32").Controls.Find(name, True)(0))
+    End Function
+
+    ' What a Logger32 user does: type a callsign and press "Look up".
+    Sub LookUp(callsign As String)
+        OnUi(Sub()
+                 Logger32Control("callsign").Text = callsign
+                 CType(Logger32Control("Look up"), Button).PerformClick()
+             End Sub)
+    End Sub
+
+    Sub PostFromLogger32(number As Integer, value As Integer)
+        OnUi(Sub()
+                 Logger32Control("messageNumber").Text = number.ToString()
+                 Logger32Control("messageValue").Text = value.ToString()
+                 CType(Logger32Control("Post"), Button).PerformClick()
+             End Sub)
+    End Sub
+
+    Function Logger32Received() As String()
+        Return OnUi(Function() CType(Logger32Control("received"), ListBox).Items.Cast(Of String).ToArray())
+    End Function
+
+    Sub ClickOn(target As Control)
+        OnUi(Sub() GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, {EventArgs.Empty}))
     End Sub
 
     Sub StopProgram()

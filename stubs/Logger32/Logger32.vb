@@ -23,11 +23,11 @@ Namespace Logger32
         Private Shared ReadOnly handlerKeeper As User32Handler = AddressOf HandleCall
         Private Shared ReadOnly messageNumbers As New Dictionary(Of String, Integer)
 
-        Private ReadOnly received As New ListBox With {.Dock = DockStyle.Fill}
-        Private ReadOnly ownTextBox As New TextBox With {.Dock = DockStyle.Top}
-        Private ReadOnly callsign As New TextBox With {.Width = 90}
-        Private ReadOnly messageNumber As New TextBox With {.Width = 40}
-        Private ReadOnly messageValue As New TextBox With {.Width = 40}
+        Private ReadOnly received As New ListBox With {.Dock = DockStyle.Fill, .Name = "received"}
+        Private ReadOnly ownTextBox As New TextBox With {.Dock = DockStyle.Top, .Name = "ownTextBox"}
+        Private ReadOnly callsign As New TextBox With {.Width = 90, .Name = "callsign"}
+        Private ReadOnly messageNumber As New TextBox With {.Width = 40, .Name = "messageNumber"}
+        Private ReadOnly messageValue As New TextBox With {.Width = 40, .Name = "messageValue"}
         Private clientWindow As IntPtr
         Private clientTextBox As IntPtr
         Private clientMessage As Integer
@@ -66,7 +66,7 @@ Namespace Logger32
         End Sub
 
         Private Shared Function NewButton(ByVal caption As String, ByVal onClick As Action) As Button
-            Dim b As New Button With {.Text = caption, .AutoSize = True}
+            Dim b As New Button With {.Text = caption, .Name = caption, .AutoSize = True}
             AddHandler b.Click, Sub() onClick()
             Return b
         End Function
