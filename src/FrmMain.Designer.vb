@@ -477,7 +477,7 @@ Partial Class FrmMain
         Me.MinimumSize = New System.Drawing.Size(20, 16)
         Me.Name = "FrmMain"
         Me.ShowInTaskbar = False
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
         Me.TopMost = True
         Me.ContextMenuStrip1.ResumeLayout(False)
         Me.ContextMenuStrip2.ResumeLayout(False)

@@ -232,12 +232,12 @@ Public Class FrmMain
     End Sub
     Sub SizeAdjust()
         ' Label5 is AutoSize, so its size measures the current text. Label4 copies that width with
-        ' a floor of 150, and Label8 matches Label4.
+        ' a floor of 150, and Label8 and the form match Label4.
         Label4.Width = Label5.Width
         If Label4.Width < 150 Then Label4.Width = 150
         Label4.Height = Label5.Height + 10
         Label8.Width = Label4.Width
-        Me.Width = Label5.Width
+        Me.Width = Label4.Width
         ' The form is only as tall as the title label plus the date label, which keeps the other
         ' controls out of view.
         Me.Height = Label8.Height + Label4.Height

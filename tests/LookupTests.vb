@@ -60,11 +60,11 @@ Public Class LookupTests
     Public Sub ClickOnTheDateSendsOnlyAFoundRealDate()
         LookUp("W1AW")
         Assert.True(WaitFor(Function() Main.Label8.Text = "W1AW"))
-        ClickOn(Main.Label4)
+        Raise(Main.Label4, "OnClick", EventArgs.Empty)
         Assert.Equal("", Logger32Text)
         LookUp("K1ABC")
         Assert.True(WaitFor(Function() Main.Label8.Text = "K1ABC"))
-        ClickOn(Main.Label4)
+        Raise(Main.Label4, "OnClick", EventArgs.Empty)
         Assert.Equal("<COMMENT:15>eQSL 2024-01-02", Logger32Text)
     End Sub
 End Class

@@ -94,8 +94,35 @@ Friend Module Program
         Return OnUi(Function() CType(Logger32Control("received"), ListBox).Items.Cast(Of String).ToArray())
     End Function
 
-    Sub ClickOn(target As Control)
-        OnUi(Sub() GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, {EventArgs.Empty}))
+    ' Raises a control's event as Windows Forms does for a click or a mouse action (OnClick, OnMouseDown, ...).
+    Sub Raise(target As Control, onEvent As String, args As EventArgs)
+        OnUi(Sub() GetType(Control).GetMethod(onEvent, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(target, {args}))
+    End Sub
+
+    ' Clicks a menu item whose handler shows a modal dialog, answered by AnswerDialog.
+    Sub ClickMenuItem(item As ToolStripMenuItem)
+        Main.BeginInvoke(Sub() item.PerformClick())
+    End Sub
+
+    ' Waits for the dialog titled title, fills it in and presses its accept button.
+    Sub AnswerDialog(title As String, fill As Action(Of Form), Optional accept As String = "OK")
+        Assert.True(WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(Function(f) f.Text = title)))
+        OnUi(Sub()
+                 Dim dialog = Application.OpenForms.Cast(Of Form).First(Function(f) f.Text = title)
+                 fill(dialog)
+                 dialog.Controls.OfType(Of Button).First(Function(b) b.Text = accept).PerformClick()
+             End Sub)
+    End Sub
+
+    ' Saves the settings as My.Application does when the program ends, and reads them back as a
+    ' new start does, then shows the program again.
+    Sub RestartProgram()
+        StopProgram()
+        OnUi(Sub()
+                 Global.LookupEQSL.My.MySettings.Default.Save()
+                 Global.LookupEQSL.My.MySettings.Default.Reload()
+                 Global.LookupEQSL.My.MyProject.Forms.FrmMain.Show()
+             End Sub)
     End Sub
 
     Sub StopProgram()

@@ -10,6 +10,7 @@ Public Class StartTests
         StartProgram()
         Assert.Equal("LookupEQSL", OnUi(Function() Main.Label8.Text))
         Assert.Equal("Select text file first", OnUi(Function() Main.Label4.Text))
+        Assert.Equal(OnUi(Function() Main.Label4.Width), OnUi(Function() Main.Width))
     End Sub
 
     <Fact>
