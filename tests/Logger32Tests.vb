@@ -16,8 +16,7 @@ Public Class Logger32Tests
     <Fact>
     Public Sub GivesUpAfterTheFifthRefusal()
         StartProgram(busy:=5)
-        Assert.True(WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(Function(f) f.Text = "Too busy")))
-        OnUi(Sub() Application.OpenForms.Cast(Of Form).First(Function(f) f.Text = "Too busy").Close())
+        AnswerDialog("Too busy", Sub(box) Return)
         Assert.True(WaitFor(Function() Main.Label2.Text = "Failed to connect"))
         Assert.Equal("Connection failed.  Too busy", OnUi(Function() Main.Label6.Text))
         Assert.False(Connected)

@@ -70,8 +70,13 @@ Friend Module Program
         Assert.True(WaitFor(Function() Logger32TextBoxhWnd <> IntPtr.Zero))
     End Sub
 
+    ' The open window with this title (Logger32's, or a dialog's), or Nothing; call it on the UI thread.
+    Function OpenForm(title As String) As Form
+        Return Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Text = title)
+    End Function
+
     Function Logger32Control(name As String) As Control
-        Return OnUi(Function() Application.OpenForms.Cast(Of Form).First(Function(f) f.Text = "Logger32").Controls.Find(name, True)(0))
+        Return OnUi(Function() OpenForm("Logger32").Controls.Find(name, True)(0))
     End Function
 
     ' What a Logger32 user does: type a callsign and press "Look up".
@@ -106,9 +111,9 @@ Friend Module Program
 
     ' Waits for the dialog titled title, fills it in and presses its accept button.
     Sub AnswerDialog(title As String, fill As Action(Of Form), Optional accept As String = "OK")
-        Assert.True(WaitFor(Function() Application.OpenForms.Cast(Of Form).Any(Function(f) f.Text = title)))
+        Assert.True(WaitFor(Function() OpenForm(title) IsNot Nothing))
         OnUi(Sub()
-                 Dim dialog = Application.OpenForms.Cast(Of Form).First(Function(f) f.Text = title)
+                 Dim dialog = OpenForm(title)
                  fill(dialog)
                  dialog.Controls.OfType(Of Button).First(Function(b) b.Text = accept).PerformClick()
              End Sub)

@@ -24,7 +24,7 @@ Public Class WindowTests
     ' Clicks one of the dialog's base colours.
     Private Shared Sub ChooseBaseColor(dialog As Form)
         Dim baseColors = dialog.Controls.Cast(Of Control).First(Function(c) c.GetType().Name = "BaseColorControl")
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(baseColors.Controls(20), {EventArgs.Empty})
+        Raise(baseColors.Controls(20), "OnClick", EventArgs.Empty)
     End Sub
 
     <Fact>
@@ -44,7 +44,7 @@ Public Class WindowTests
         Dim saved = IO.Path.Combine(folder, "AGMemberListDated.txt")
         ClickMenuItem(Main.ToolStripMenuItem3)
         AnswerDialog("Save As", Sub(d) TypeFileName(d, saved), "Save")
-        Assert.True(WaitFor(Function() IO.File.Exists(saved) AndAlso Not Application.OpenForms.Cast(Of Form).Any(Function(f) f.Text = "Save As")))
+        Assert.True(WaitFor(Function() IO.File.Exists(saved) AndAlso OpenForm("Save As") Is Nothing))
         Dim served = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/eqsl/www/qslcard/DownloadedFiles/AGMemberListDated.txt")
         Assert.Equal(IO.File.ReadAllText(served), IO.File.ReadAllText(saved))
     End Sub
