@@ -181,8 +181,8 @@ Public Class FrmMain
     Private Sub Check_2()
         foundFlag = False
         tempString = ""
-        ' FileName must name a readable list file. Nothing here checks for an empty or missing
-        ' path.
+        ' Without a list file (none chosen yet, or moved away) there is nothing to look up in.
+        If Not File.Exists(FileName) Then Exit Sub
         Using sr As New StreamReader(FileName, System.Text.Encoding.Default)
             ' The loop only stops early after an automatic transfer. Otherwise it reads to the
             ' end, so a later duplicate callsign line overwrites the labels.
@@ -291,7 +291,7 @@ Public Class FrmMain
     End Sub
 
     Private Sub ToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem2.Click
-        OpenFileDialog1.ShowDialog()
+        If OpenFileDialog1.ShowDialog() <> DialogResult.OK Then Exit Sub
         FileName = OpenFileDialog1.FileName
         ' TextBox1 and TextBox2 are bound to settings, so the chosen file is remembered for the
         ' next start.

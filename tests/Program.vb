@@ -7,6 +7,10 @@ Imports System.Threading
 Friend Module Program
     Private ReadOnly uiControl As Control = StartUiThread()
 
+    ' What the program's window procedure threw since the last start; a message loop hands it to
+    ' Application.ThreadException.
+    Friend Thrown As Exception
+
     ' Not in the module's constructor: the UI thread reads uiControl, which would wait for it.
     Private Function StartUiThread() As Control
         Dim uiReady As New ManualResetEvent(False)
@@ -14,6 +18,7 @@ Friend Module Program
         Dim ui As New Thread(Sub()
                                  made = New Control()
                                  made.Handle.ToString()
+                                 AddHandler Application.ThreadException, Sub(sender, e) Thrown = e.Exception
                                  uiReady.Set()
                                  Application.Run()
                              End Sub)
@@ -52,6 +57,7 @@ Friend Module Program
     ' connections Logger32 refuses.
     Sub StartProgram(Optional busy As Integer = 0, Optional listFile As String = "")
         Environment.SetEnvironmentVariable("LOGGER32_BUSY", busy.ToString())
+        Thrown = Nothing
         OnUi(Sub()
                  Global.LookupEQSL.My.MySettings.Default.Reset()
                  Global.LookupEQSL.My.MySettings.Default.FileName = listFile

@@ -28,15 +28,23 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub SelectedListFileIsShownAndRememberedForTheNextStart()
+    Public Sub SelectedListFileIsShownRememberedAndKeptWhenTheChooserIsCancelled()
         Dim listFile = IO.Path.Combine(folder, "list.txt")
         IO.File.WriteAllText(listFile, "K1ABC,2024-01-02")
+        Assert.True(WaitFor(Function() Logger32TextBoxhWnd <> IntPtr.Zero))
+        LookUp("K1ABC")
+        Assert.Equal({"LookupEQSL", "Select text file first"}, OnUi(Function() {Main.Label8.Text, Main.Label4.Text}))
+        Assert.Null(Thrown)
         ClickMenuItem(Main.ToolStripMenuItem2)
         AnswerDialog("Open", Sub(d) TypeFileName(d, listFile), "Open")
         Assert.True(WaitFor(Function() Main.Label4.Text = "list.txt"))
         RestartProgram()
         Assert.Equal("list.txt", OnUi(Function() Main.Label4.Text))
         Assert.Equal(listFile, FileName)
+        ClickMenuItem(Main.ToolStripMenuItem2)
+        AnswerDialog("Open", Sub(d) Return, "Cancel")
+        Assert.True(WaitFor(Function() OpenForm("Open") Is Nothing))
+        Assert.Equal({"list.txt", listFile}, OnUi(Function() {Main.Label4.Text, FileName}))
     End Sub
 
     <Fact>

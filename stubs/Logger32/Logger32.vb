@@ -120,7 +120,12 @@ Namespace Logger32
         Private Shared Sub CallWndProc(ByVal target As Control, ByVal msg As Integer, ByVal wParam As Long, ByVal lParam As Long)
             Dim m As Message = Message.Create(target.Handle, msg, New IntPtr(wParam), New IntPtr(lParam))
             Dim wndProc As MethodInfo = target.GetType().GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, {GetType(Message).MakeByRefType()}, Nothing)
-            wndProc.Invoke(target, New Object() {m})
+            ' As in a message loop, what the window procedure throws goes to Application.ThreadException.
+            Try
+                wndProc.Invoke(target, New Object() {m})
+            Catch ex As TargetInvocationException
+                Application.OnThreadException(ex.InnerException)
+            End Try
         End Sub
 
         ' Logger32's side of the registered message.
