@@ -2,7 +2,6 @@ Imports System.Runtime.InteropServices
 Imports System.IO
 Imports System.Net
 Public Class FrmMain
-    Dim tempString As String
     Dim adifText As String
     Dim foundFlag As Boolean
     Dim mousePoint As Point
@@ -40,7 +39,7 @@ Public Class FrmMain
                 Case 109
                     ' Message 109 runs the lookup for the callsign most recently parsed from
                     ' RichTextBox1, then gives focus back to Logger32.
-                    Check_2()
+                    LookupCallsign()
                     AppActivate("Logger32")
             End Select
         End If
@@ -172,15 +171,14 @@ Public Class FrmMain
             'Logger32 is there but rejected registered message
             'No more tries available
             Timer.Enabled = False
-            MsgBox("Unable to connect to Logger32.  I tried 5 different registered messages and all were rejected", 0, "Too busy")
+            MsgBox("Unable to connect to Logger32.  I tried 5 different registered messages and all were rejected", MsgBoxStyle.OkOnly, "Too busy")
             Label6.Text = "Connection failed.  Too busy"
             Label2.Text = "Failed to connect"
         End If
         Timer.Enabled = False
     End Sub
-    Private Sub Check_2()
+    Private Sub LookupCallsign()
         foundFlag = False
-        tempString = ""
         ' Without a list file (none chosen yet, or moved away) there is nothing to look up in.
         If Not File.Exists(FileName) Then Exit Sub
         Using sr As New StreamReader(FileName, System.Text.Encoding.Default)
@@ -327,8 +325,6 @@ Public Class FrmMain
     End Sub
 
     Private Sub ToolStripMenuItem3_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem3.Click
-        Dim path As String
-        path = Application.StartupPath
         Dim saveFile1 As New SaveFileDialog()
         saveFile1.FileName = "AGMemberListDated.txt"
         If saveFile1.ShowDialog() = DialogResult.OK Then
